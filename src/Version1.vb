@@ -1,0 +1,830 @@
+Imports AlleFen.Objects
+Imports System.Xml.XPath
+Imports Microsoft.VisualBasic
+Imports System.Xml
+Imports System.IO
+
+''' <summary>
+''' Reads and writes the version-1 pribevan layout. WriteXML stamps fileversion "1" on every export.
+''' </summary>
+Class Version1
+Implements IVersion
+    ''' <summary>
+    ''' Written as applicationname into both the export and the return file.
+    ''' </summary>
+    Private _applicationName As String = String.Empty
+    ''' <summary>
+    ''' Filled by LoadDocuments and never cleared. GetDocument indexes into it by position.
+    ''' </summary>
+    Public lstDocs As New List(Of Document)
+
+
+    Public Property applicationName() As String _
+        Implements IVersion.applicationName
+        Get
+            Return _applicationName
+        End Get
+        Set(ByVal value As String)
+            _applicationName = value
+        End Set
+    End Property
+
+    Public Sub New(ByVal appName As String)
+        applicationName = appName
+    End Sub
+
+    ''' <summary>
+    ''' Appends one Document per document element. An absent child element leaves its field at the
+    ''' default. A value that fails parsing throws with the sequence number and stops the load.
+    ''' </summary>
+    Public Overridable Sub LoadDocuments(ByVal xDocument As XPathDocument) _
+        Implements IVersion.LoadDocuments
+        Dim xNavSelf As XPathNavigator = xDocument.CreateNavigator
+        ' Only document elements under the pribevan root are read. The root-level applicationname,
+        ' fileversion, ismonthlyprocessing, processingmonth and processingyear that WriteXML emits
+        ' are ignored here.
+        Dim xNodes As XPathNodeIterator = xNavSelf.Select("/pribevan/document")
+        Do While xNodes.MoveNext
+            Dim Doc As New Document
+            Dim xNavRow As XPathNavigator
+            xNavRow = xNodes.Current
+            ' get sequence number
+            Dim xTempNode As XPathNavigator = xNavRow.SelectSingleNode("sequencenumber")
+            ' The sequence number is read first so every later error message can cite it. When it
+            ' is missing or empty, the messages show the field's default value instead.
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "sequencenumber" _
+                  AndAlso Not String.IsNullOrEmpty(xTempNode.Value) Then
+                    Dim iValue As Long
+                    If Long.TryParse(xTempNode.Value, iValue) Then
+                        Doc.sequenceNumber = iValue
+                    Else
+                        ' Throwing here abandons this document and all later ones. Documents
+                        ' already added to lstDocs stay there.
+                        Throw New Exception("Incorrect sequence number. Please insert a numeric value.")
+                    End If
+                End If
+            End If
+            ' get document type
+            xTempNode = xNavRow.SelectSingleNode("documenttype")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "documenttype" Then
+                    Doc.documentType = xTempNode.Value
+                End If
+            End If
+            ' get document number
+            xTempNode = xNavRow.SelectSingleNode("docnumber")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "docnumber" _
+                 AndAlso Not String.IsNullOrEmpty(xTempNode.Value) Then
+                    Doc.docNumber = xTempNode.Value
+                End If
+            End If
+            ' get client NIF
+            xTempNode = xNavRow.SelectSingleNode("clientnif")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "clientnif" _
+                AndAlso Not String.IsNullOrEmpty(xTempNode.Value) Then
+                    Doc.clientNIF = xTempNode.Value
+                End If
+            End If
+            ' get document date
+            xTempNode = xNavRow.SelectSingleNode("documentdate")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "documentdate" Then
+                    Dim iValue As Date
+                    ' Unlike the text fields, an empty documentdate fails TryParse and throws.
+                    ' Only an absent element leaves the date unset. Both TryParse and CDate follow
+                    ' the current culture.
+                    If DateTime.TryParse(xTempNode.Value, iValue) Then
+                        Doc.documentDate = CDate(xTempNode.Value)
+                    Else
+                        Throw New Exception("Incorrect document date at sequence number: " & Doc.sequenceNumber _
+                          & ". Please insert a date value.")
+                    End If
+                End If
+            End If
+            ' get expiration date
+            xTempNode = xNavRow.SelectSingleNode("expirationdate")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "expirationdate" Then
+                    Dim iValue As Date
+                    If DateTime.TryParse(xTempNode.Value, iValue) Then
+                        Doc.expirationDate = CDate(xTempNode.Value)
+                    Else
+                        Throw New Exception("Incorrect expiration date at sequence number: " & Doc.sequenceNumber _
+                          & ". Please insert a date value.")
+                    End If
+                End If
+            End If
+            ' get processing month
+            xTempNode = xNavRow.SelectSingleNode("processingmonth")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "processingmonth" _
+                AndAlso Not String.IsNullOrEmpty(xTempNode.Value) Then
+                    Dim iValue As Integer
+                    If Integer.TryParse(xTempNode.Value, iValue) Then
+                        ' Integer.TryParse only validates here; the original text is stored, and
+                        ' any integer, including 0 or 13, is accepted.
+                        Doc.processingMonth = xTempNode.Value
+                    Else
+                        Throw New Exception("Incorrect processing month at sequence number: " & Doc.sequenceNumber _
+                         & ". Please insert a numeric value.")
+                    End If
+                End If
+            End If
+            ' get processing year
+            xTempNode = xNavRow.SelectSingleNode("processingyear")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "processingyear" _
+                AndAlso Not String.IsNullOrEmpty(xTempNode.Value) Then
+                    Dim iValue As Integer
+                    If Integer.TryParse(xTempNode.Value, iValue) Then
+                        Doc.processingYear = xTempNode.Value
+                    Else
+                        Throw New Exception("Incorrect processing year at sequence number: " & Doc.sequenceNumber _
+                         & ". Please insert a numeric value.")
+                    End If
+                End If
+            End If
+            ' get description
+            xTempNode = xNavRow.SelectSingleNode("description")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "description" Then
+                    Doc.Description = xTempNode.Value
+                End If
+            End If
+            ' get net total
+            xTempNode = xNavRow.SelectSingleNode("nettotal")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "nettotal" Then
+                    Dim decValue As Decimal
+                    ' The dot is swapped for a comma before parsing with the current culture, so
+                    ' "12.50" reads as 12.5 only where the comma is the decimal separator. Every
+                    ' decimal field in this method depends on that.
+                    If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                        Doc.netTotal = decValue
+                    Else
+                        Throw New Exception("Incorrect net total at sequence number: " & Doc.sequenceNumber _
+                           & ". Please insert a decimal value.")
+                    End If
+                End If
+            End If
+            ' get tax retained value
+            xTempNode = xNavRow.SelectSingleNode("taxretainedvalue")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "taxretainedvalue" Then
+                    Dim decValue As Decimal
+                    If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                        Doc.taxRetainedValue = decValue
+                    Else
+                        Throw New Exception("Incorrect tax retained value at sequence number: " & Doc.sequenceNumber _
+                           & ". Please insert a decimal value.")
+                    End If
+                End If
+            End If
+            ' get vat amount
+            xTempNode = xNavRow.SelectSingleNode("taxamount")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "taxamount" Then
+                    Dim decValue As Decimal
+                    If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                        Doc.taxAmount = decValue
+                    Else
+                        Throw New Exception("Incorrect tax amount at sequence number: " & Doc.sequenceNumber _
+                           & ". Please insert a decimal value.")
+                    End If
+                End If
+            End If
+            ' get gross total
+            xTempNode = xNavRow.SelectSingleNode("grosstotal")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "grosstotal" Then
+                    Dim decValue As Decimal
+                    If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                        Doc.grossTotal = decValue
+                    Else
+                        Throw New Exception("Incorrect gross total at sequence number: " & Doc.sequenceNumber _
+                           & ". Please insert a decimal value.")
+                    End If
+                End If
+            End If
+            ' get observations
+            xTempNode = xNavRow.SelectSingleNode("observations")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "observations" Then
+                    Doc.Observations = xTempNode.Value
+
+                End If
+            End If
+            ' get tax retained
+            xTempNode = xNavRow.SelectSingleNode("taxretained")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "taxretained" Then
+                    Dim iValue As Boolean
+                    ' Boolean.TryParse accepts only "true" or "false" in any letter case. "1", "0"
+                    ' or an empty value throw. WriteXML writes the lowercase words, so its output
+                    ' reads back.
+                    If Boolean.TryParse(xTempNode.Value, iValue) Then
+                        Doc.taxRetained = iValue
+                    Else
+                        Throw New Exception("Incorrect tax retained at sequence number: " & Doc.sequenceNumber _
+                           & ". Please insert a boolean value.")
+
+                    End If
+                End If
+            End If
+            ' get tax retained percentage
+            xTempNode = xNavRow.SelectSingleNode("taxretainedpercentage")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "taxretainedpercentage" Then
+                    Dim decValue As Decimal
+                    If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                        Doc.taxRetainedPercentage = decValue
+                    Else
+                        Throw New Exception("Incorrect tax retained percentage at sequence number: " & Doc.sequenceNumber _
+                           & ". Please insert a decimal value.")
+
+                    End If
+                End If
+            End If
+            ' get tax included
+            xTempNode = xNavRow.SelectSingleNode("taxincluded")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "taxincluded" Then
+                    Dim decValue As Boolean
+                    If Boolean.TryParse(xTempNode.Value, decValue) Then
+                        Doc.taxIncluded = decValue
+                    Else
+                        Throw New Exception("Incorrect tax included at sequence number: " & Doc.sequenceNumber _
+                          & ". Please insert a boolean value.")
+                    End If
+                End If
+            End If
+            ' get generate mb reference
+            xTempNode = xNavRow.SelectSingleNode("genmbreference")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "genmbreference" Then
+                    Dim boolValue As Boolean
+                    If Boolean.TryParse(xTempNode.Value, boolValue) Then
+                        Doc.genMBReference = boolValue
+                    Else
+                        Throw New Exception("Incorrect generate mb reference at sequence number: " & Doc.sequenceNumber _
+                          & ". Please insert a boolean value.")
+                    End If
+                End If
+            End If
+            ' get tax exemption
+            xTempNode = xNavRow.SelectSingleNode("taxexemption")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "taxexemption" Then
+                    Doc.taxExemption = xTempNode.Value
+                End If
+            End If
+            ' get ship point 
+            xTempNode = xNavRow.SelectSingleNode("shipfrom")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "shipfrom" Then
+                    Doc.shipFrom = xTempNode.Value
+                End If
+            End If
+            ' get delivery point 
+            xTempNode = xNavRow.SelectSingleNode("shipto")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "shipto" Then
+                    Doc.shipTo = xTempNode.Value
+
+                End If
+            End If
+            ' get expedition date
+            xTempNode = xNavRow.SelectSingleNode("expeditiondate")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "expeditiondate" Then
+                    Dim iValue As Date
+                    If DateTime.TryParse(xTempNode.Value, iValue) Then
+                        Doc.expeditionDate = iValue
+                    Else
+                        Throw New Exception("Incorrect expedition date at sequence number: " & Doc.sequenceNumber _
+                           & ". Please insert a date value.")
+
+                    End If
+                End If
+            End If
+            ' get delivery date
+            xTempNode = xNavRow.SelectSingleNode("deliverydate")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "deliverydate" Then
+                    Dim iValue As Date
+                    If DateTime.TryParse(xTempNode.Value, iValue) Then
+                        Doc.deliveryDate = iValue
+                    Else
+                        Throw New Exception("Incorrect delivery date at sequence number: " & Doc.sequenceNumber _
+                           & ". Please insert a date value.")
+                    End If
+                End If
+            End If
+            ' get expedition time
+            xTempNode = xNavRow.SelectSingleNode("expeditiontime")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "expeditiontime" Then
+                    Dim iValue As Date
+                    If DateTime.TryParse(xTempNode.Value, iValue) Then
+                        ' Only hours and minutes are kept, as text, so "14:35:20" becomes "14:35".
+                        ' Any date part in the value is dropped.
+                        Doc.expeditionTime = Format(iValue, "HH:mm")
+                    Else
+                        Throw New Exception("Incorrect expedition time at sequence number: " & Doc.sequenceNumber _
+                           & ". Please insert a time value.")
+                    End If
+                End If
+            End If
+            ' get vehicle registration
+            xTempNode = xNavRow.SelectSingleNode("vehicleregistration")
+            If Not xTempNode Is Nothing Then
+                If xTempNode.LocalName = "vehicleregistration" Then
+                    Doc.vehicleRegistration = xTempNode.Value
+                End If
+            End If
+            ' Rows are this document's own row children, read in document order. Their error
+            ' messages cite the document's sequence number, not the row's position.
+            Dim lstNodes As XPathNodeIterator = xNavRow.Select("row")
+            Do While lstNodes.MoveNext
+                ' get row info
+                Dim dNode As New DocumentRow
+                Dim xNav As XPathNavigator
+                xNav = lstNodes.Current
+                xTempNode = xNav.SelectSingleNode("productid")
+                If Not xTempNode Is Nothing Then
+                    If xTempNode.LocalName = "productid" AndAlso _
+                        Not String.IsNullOrEmpty(xTempNode.Value) Then
+                        Dim iValue As Integer
+                        ' productid is parsed as Integer, unlike the Long sequence number. A value
+                        ' beyond Integer range fails TryParse and throws the numeric-value error.
+                        If Integer.TryParse(xTempNode.Value, iValue) Then
+                            dNode.productID = iValue
+                        Else
+                            Throw New Exception("Incorrect product id at sequence number: " & Doc.sequenceNumber _
+                          & ". Please insert a numeric value.")
+                        End If
+                    End If
+                End If
+                xTempNode = xNav.SelectSingleNode("description")
+                If Not xTempNode Is Nothing Then
+                    If xTempNode.LocalName = "description" Then
+                        dNode.Description = xTempNode.Value
+                    End If
+                End If
+                xTempNode = xNav.SelectSingleNode("unitprice")
+                If Not xTempNode Is Nothing Then
+                    If xTempNode.LocalName = "unitprice" Then
+                        Dim decValue As Decimal
+                        If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                            dNode.unitPrice = decValue
+                        Else
+                            Throw New Exception("Incorrect unit price at sequence number: " & Doc.sequenceNumber _
+                          & ". Please insert a decimal value.")
+                        End If
+                    End If
+                End If
+                xTempNode = xNav.SelectSingleNode("tax")
+                If Not xTempNode Is Nothing Then
+                    If xTempNode.LocalName = "tax" Then
+                        Dim decValue As Decimal
+                        If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                            dNode.Tax = decValue
+                        Else
+                            Throw New Exception("Incorrect tax at sequence number: " & Doc.sequenceNumber _
+                         & ". Please insert a decimal value.")
+
+                        End If
+                    End If
+                End If
+
+                xTempNode = xNav.SelectSingleNode("quantity")
+                If Not xTempNode Is Nothing Then
+                    If xTempNode.LocalName = "quantity" Then
+                        Dim decValue As Decimal
+                        If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                            dNode.Quantity = decValue
+                        Else
+                            Throw New Exception("Incorrect quantity at sequence number: " & Doc.sequenceNumber _
+                          & ". Please insert a decimal value.")
+                        End If
+                    End If
+                End If
+                xTempNode = xNav.SelectSingleNode("discount")
+                If Not xTempNode Is Nothing Then
+                    If xTempNode.LocalName = "discount" Then
+                        Dim decValue As Decimal
+                        If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                            dNode.Discount = decValue
+                        Else
+                            Throw New Exception("Incorrect discount at sequence number: " & Doc.sequenceNumber _
+                          & ". Please insert a decimal value.")
+                        End If
+                    End If
+                End If
+                xTempNode = xNav.SelectSingleNode("linenettotal")
+                If Not xTempNode Is Nothing Then
+                    If xTempNode.LocalName = "linenettotal" Then
+                        Dim decValue As Decimal
+                        If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                            dNode.lineNetTotal = decValue
+                        Else
+                            Throw New Exception("Incorrect line net total at sequence number: " & Doc.sequenceNumber _
+                          & ". Please insert a decimal value.")
+                        End If
+                    End If
+                End If
+                Doc.docRows.Add(dNode)
+            Loop
+            ' end row info
+            lstDocs.Add(Doc)
+        Loop
+    End Sub
+
+    Public Overridable Function GetDocument(ByVal docNumber As Integer) As Object _
+      Implements IVersion.GetDocument
+        ' docNumber is a zero-based position in lstDocs, not the docnumber element. An index
+        ' outside 0 to Count-1 throws ArgumentOutOfRangeException.
+        Dim doc As Document = lstDocs.Item(docNumber)
+        Return doc
+    End Function
+
+    Public Overridable Function ValidateDoc(ByVal docObj As Object) As Boolean _
+      Implements IVersion.ValidateDoc
+        Dim retValue As Boolean = True
+        Return retValue
+    End Function
+
+    ''' <summary>
+    ''' Builds a version-1 export from lstDocuments and saves it to filePath. Processing month and
+    ''' year appear at the root and in each document only when isProcessing is True.
+    ''' </summary>
+    Public Sub WriteXML(ByVal filePath As String, ByVal isProcessing As Boolean, _
+        ByVal ProcessingMonth As Integer, ByVal ProcessingYear As Integer, _
+        ByVal lstDocuments As Collection) _
+        Implements IVersion.WriteXML
+        Dim strDoc As Document
+        For Each objDoc As Object In lstDocuments
+            strDoc = objDoc
+        Next
+        ' Create an instance of the XmlDocument class.
+        Dim xmlDoc As New XmlDocument()
+
+        'write root element
+        Dim xmlRoot As XmlElement = xmlDoc.CreateElement("pribevan")
+        xmlDoc.AppendChild(xmlRoot)
+        'write application name
+        Dim xmlC As XmlElement = xmlDoc.CreateElement("applicationname")
+        xmlRoot.AppendChild(xmlC)
+        Dim elemText As XmlText = xmlDoc.CreateTextNode(_applicationName)
+        xmlC.AppendChild(elemText)
+        'write file version
+        xmlC = xmlDoc.CreateElement("fileversion")
+        xmlRoot.AppendChild(xmlC)
+        ' Fixed to "1" for this class; LoadDocuments does not check it.
+        elemText = xmlDoc.CreateTextNode("1")
+        xmlC.AppendChild(elemText)
+        ' write processing
+        xmlC = xmlDoc.CreateElement("ismonthlyprocessing")
+        xmlRoot.AppendChild(xmlC)
+        ' LCase turns the Boolean's "True" or "False" into "true" or "false", the form
+        ' Boolean.TryParse accepts when the file is loaded again.
+        elemText = xmlDoc.CreateTextNode(LCase(isProcessing))
+        xmlC.AppendChild(elemText)
+        If isProcessing Then
+            xmlC = xmlDoc.CreateElement("processingmonth")
+            xmlRoot.AppendChild(xmlC)
+            elemText = xmlDoc.CreateTextNode(ProcessingMonth)
+            xmlC.AppendChild(elemText)
+            xmlC = xmlDoc.CreateElement("processingyear")
+            xmlRoot.AppendChild(xmlC)
+            elemText = xmlDoc.CreateTextNode(ProcessingYear)
+            xmlC.AppendChild(elemText)
+        End If
+        Dim xmlP As XmlElement
+        Dim xmlF As XmlElement
+        Dim strTask As DocumentRow
+        ' Each item is converted to Document as the loop reaches it, so any other type throws
+        ' InvalidCastException.
+        For Each strDoc In lstDocuments
+            'write Document
+            xmlC = xmlDoc.CreateElement("document")
+            xmlRoot.AppendChild(xmlC)
+            With strDoc
+                ' create sequence number
+                xmlP = xmlDoc.CreateElement("sequencenumber")
+                xmlC.AppendChild(xmlP)
+                elemText = xmlDoc.CreateTextNode(.sequenceNumber)
+                xmlP.AppendChild(elemText)
+                ' create type
+                xmlP = xmlDoc.CreateElement("documenttype")
+                xmlC.AppendChild(xmlP)
+                elemText = xmlDoc.CreateTextNode(.documentType)
+                xmlP.AppendChild(elemText)
+                ' create doc number
+                If Not String.IsNullOrEmpty(.docNumber) Then
+                    xmlP = xmlDoc.CreateElement("docnumber")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(.docNumber)
+                    xmlP.AppendChild(elemText)
+                End If
+                ' create clientNIF
+                If Not String.IsNullOrEmpty(.clientNIF) Then
+                    xmlP = xmlDoc.CreateElement("clientnif")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(.clientNIF)
+                    xmlP.AppendChild(elemText)
+                End If
+                ' create document date
+                If CDate(.documentDate) > CDate(#12:00:00 AM#) Then
+                    xmlP = xmlDoc.CreateElement("documentdate")
+                    xmlC.AppendChild(xmlP)
+                    ' Only the date part is written, as yyyy-MM-dd, so any time held in
+                    ' documentDate is lost on export.
+                    elemText = xmlDoc.CreateTextNode(Format(.documentDate, "yyyy-MM-dd"))
+                    xmlP.AppendChild(elemText)
+                End If
+                ' create expiration date
+                If CDate(.expirationDate) > CDate(#12:00:00 AM#) Then
+                    xmlP = xmlDoc.CreateElement("expirationdate")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(Format(.expirationDate, "yyyy-MM-dd"))
+                    xmlP.AppendChild(elemText)
+                End If
+                ' create processing month
+                If Not String.IsNullOrEmpty(.processingMonth) And isProcessing Then
+                    xmlP = xmlDoc.CreateElement("processingmonth")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(.processingMonth)
+                    xmlP.AppendChild(elemText)
+                End If
+                ' create processing year
+                If Not String.IsNullOrEmpty(.processingYear) And isProcessing Then
+                    xmlP = xmlDoc.CreateElement("processingyear")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(.processingYear)
+                    xmlP.AppendChild(elemText)
+                End If
+                ' create description
+                If Not String.IsNullOrEmpty(.Description) Then
+                    xmlP = xmlDoc.CreateElement("description")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(.Description)
+                    xmlP.AppendChild(elemText)
+                End If
+                ' create net total
+                xmlP = xmlDoc.CreateElement("nettotal")
+                xmlC.AppendChild(xmlP)
+                ' netTotal is converted with the current culture and no fixed format, unlike the
+                ' other totals, so it keeps all its decimal places.
+                elemText = xmlDoc.CreateTextNode(.netTotal)
+                xmlP.AppendChild(elemText)
+                ' create tax retained value
+                xmlP = xmlDoc.CreateElement("taxretainedvalue")
+                xmlC.AppendChild(xmlP)
+                ' "##0.00" rounds to two places without grouping, so 1234.567 becomes "1234.57",
+                ' using the current culture's decimal separator. LoadDocuments accepts a dot, or a
+                ' comma under a comma culture.
+                elemText = xmlDoc.CreateTextNode(Format(.taxRetainedValue, "##0.00"))
+                xmlP.AppendChild(elemText)
+                ' create tax amount
+                xmlP = xmlDoc.CreateElement("taxamount")
+                xmlC.AppendChild(xmlP)
+                elemText = xmlDoc.CreateTextNode(Format(.taxAmount, "##0.00"))
+                xmlP.AppendChild(elemText)
+                ' create gross total
+                xmlP = xmlDoc.CreateElement("grosstotal")
+                xmlC.AppendChild(xmlP)
+                elemText = xmlDoc.CreateTextNode(Format(.grossTotal, "##0.00"))
+                xmlP.AppendChild(elemText)
+                ' write observations
+                If Not String.IsNullOrEmpty(.Observations) Then
+                    xmlP = xmlDoc.CreateElement("observations")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(.Observations)
+                    xmlP.AppendChild(elemText)
+                End If
+                ' tax retained
+                xmlP = xmlDoc.CreateElement("taxretained")
+                xmlC.AppendChild(xmlP)
+                elemText = xmlDoc.CreateTextNode(LCase(.taxRetained.ToString))
+                xmlP.AppendChild(elemText)
+                ' tax retained percentage
+                xmlP = xmlDoc.CreateElement("taxretainedpercentage")
+                xmlC.AppendChild(xmlP)
+                elemText = xmlDoc.CreateTextNode(Format(.taxRetainedPercentage, "##0.00"))
+                xmlP.AppendChild(elemText)
+                ' tax included
+                xmlP = xmlDoc.CreateElement("taxincluded")
+                xmlC.AppendChild(xmlP)
+                elemText = xmlDoc.CreateTextNode(LCase(.taxIncluded.ToString))
+                xmlP.AppendChild(elemText)
+                ' generate mb reference
+                xmlP = xmlDoc.CreateElement("genmbreference")
+                xmlC.AppendChild(xmlP)
+                elemText = xmlDoc.CreateTextNode(LCase(.genMBReference.ToString))
+                xmlP.AppendChild(elemText)
+                ' tax exemption
+                If Not String.IsNullOrEmpty(.taxExemption) Then
+                    xmlP = xmlDoc.CreateElement("taxexemption")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(.taxExemption)
+                    xmlP.AppendChild(elemText)
+                End If
+                ' create shipping point
+                If Not String.IsNullOrEmpty(.shipFrom) Then
+                    xmlP = xmlDoc.CreateElement("shipfrom")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(.shipFrom)
+                    xmlP.AppendChild(elemText)
+                End If
+                ' create delivery point
+                If Not String.IsNullOrEmpty(.shipTo) Then
+                    xmlP = xmlDoc.CreateElement("shipto")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(.shipTo)
+                    xmlP.AppendChild(elemText)
+                End If
+                ' create expedition date
+                If CDate(.expeditionDate) > CDate(#12:00:00 AM#) Then
+                    xmlP = xmlDoc.CreateElement("expeditiondate")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(Format(.expeditionDate, "yyyy-MM-dd"))
+                    xmlP.AppendChild(elemText)
+                End If
+                ' create delivery date
+                If CDate(.deliveryDate) > CDate(#12:00:00 AM#) Then
+                    xmlP = xmlDoc.CreateElement("deliverydate")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(Format(.deliveryDate, "yyyy-MM-dd"))
+                    xmlP.AppendChild(elemText)
+                End If
+                ' create expedition time
+                If IsDate(.expeditionTime) Then
+                    xmlP = xmlDoc.CreateElement("expeditiontime")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(Format(.expeditionTime, "HH:mm"))
+                    xmlP.AppendChild(elemText)
+                End If
+                ' create vehicle registration
+                If Not String.IsNullOrEmpty(.vehicleRegistration) Then
+                    xmlP = xmlDoc.CreateElement("vehicleregistration")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(.vehicleRegistration)
+                    xmlP.AppendChild(elemText)
+                End If
+                ' write row info
+                For Each strTask In .docRows
+                    xmlP = xmlDoc.CreateElement("row")
+                    xmlC.AppendChild(xmlP)
+                    'write productid
+                    xmlF = xmlDoc.CreateElement("productid")
+                    xmlP.AppendChild(xmlF)
+                    elemText = xmlDoc.CreateTextNode(strTask.productID)
+                    xmlF.AppendChild(elemText)
+                    'write description
+                    xmlF = xmlDoc.CreateElement("description")
+                    xmlP.AppendChild(xmlF)
+                    elemText = xmlDoc.CreateTextNode(strTask.Description)
+                    xmlF.AppendChild(elemText)
+                    'write unit price
+                    xmlF = xmlDoc.CreateElement("unitprice")
+                    xmlP.AppendChild(xmlF)
+                    elemText = xmlDoc.CreateTextNode(strTask.unitPrice)
+                    xmlF.AppendChild(elemText)
+                    'write tax 
+                    xmlF = xmlDoc.CreateElement("tax")
+                    xmlP.AppendChild(xmlF)
+                    elemText = xmlDoc.CreateTextNode(Format(strTask.Tax, "##0.00"))
+                    xmlF.AppendChild(elemText)
+                    'write quantity
+                    xmlF = xmlDoc.CreateElement("quantity")
+                    xmlP.AppendChild(xmlF)
+                    elemText = xmlDoc.CreateTextNode(Format(strTask.Quantity, "##0.00"))
+                    xmlF.AppendChild(elemText)
+                    'write discount
+                    xmlF = xmlDoc.CreateElement("discount")
+                    xmlP.AppendChild(xmlF)
+                    elemText = xmlDoc.CreateTextNode(Format(strTask.Discount, "##0.00"))
+                    xmlF.AppendChild(elemText)
+                    'write line net total
+                    xmlF = xmlDoc.CreateElement("linenettotal")
+                    xmlP.AppendChild(xmlF)
+                    elemText = xmlDoc.CreateTextNode(Format(strTask.lineNetTotal, "##0.00"))
+                    xmlF.AppendChild(elemText)
+                Next
+            End With
+        Next
+        If String.IsNullOrEmpty(Path.GetExtension(filePath)) Then
+            ' Without an extension, filePath is used as a name prefix. Today's date as a
+            ' whole-number OLE Automation serial is appended, then "_" and the current time as
+            ' HHmmss, so prefix "exp" at 14:30:05 gives "exp" + serial + "_143005.xml". No
+            ' separator is inserted, so a folder path needs its trailing backslash.
+            xmlDoc.Save(filePath & New Date(Now.Year, Now.Month, Now.Day).ToOADate _
+               & "_" & Format(Now, "HHmmss") & ".xml")
+        Else
+            xmlDoc.Save(filePath)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Writes a return file next to filePath listing each document's type code, numbers and
+    ''' signature. Items are read late-bound through NDoc, Serie, NumDocumento and Assinatura. They
+    ''' need not be Document objects, but they must expose those members, or a
+    ''' MissingMemberException is thrown at run time.
+    ''' </summary>
+    Public Sub CreateReturnFile(ByVal filePath As String, ByVal lstDocuments As Collection) _
+        Implements IVersion.CreateReturnFile
+        ' Create an instance of the XmlDocument class.
+        Dim xmlDoc As New XmlDocument()
+        ' write root element
+        Dim xmlRoot As XmlElement = xmlDoc.CreateElement("pribevan")
+        xmlDoc.AppendChild(xmlRoot)
+        ' create file type
+        Dim xmlC As XmlElement = xmlDoc.CreateElement("filetype")
+        xmlRoot.AppendChild(xmlC)
+        Dim elemText As XmlText = xmlDoc.CreateTextNode("Return")
+        xmlC.AppendChild(elemText)
+        'write application name
+        xmlC = xmlDoc.CreateElement("applicationname")
+        xmlRoot.AppendChild(xmlC)
+        elemText = xmlDoc.CreateTextNode(_applicationName)
+        xmlC.AppendChild(elemText)
+        Dim xmlP As XmlElement
+        For Each objDoc In lstDocuments
+            ' Len of Nothing is 0, so documents without an NDoc are left out entirely.
+            If Len(objDoc.NDoc) > 0 Then
+                With objDoc
+                    'write Document
+                    xmlC = xmlDoc.CreateElement("document")
+                    xmlRoot.AppendChild(xmlC)
+                    'write document type
+                    xmlP = xmlDoc.CreateElement("documenttype")
+                    xmlC.AppendChild(xmlP)
+                    ' A Serie letter outside this list leaves documenttype empty but still writes
+                    ' the rest of the document.
+                    Select Case .Serie
+                        Case "F"
+                            elemText = xmlDoc.CreateTextNode("FT")
+                            xmlP.AppendChild(elemText)
+                        Case "D"
+                            elemText = xmlDoc.CreateTextNode("ND")
+                            xmlP.AppendChild(elemText)
+                        Case "C"
+                            elemText = xmlDoc.CreateTextNode("NC")
+                            xmlP.AppendChild(elemText)
+                        Case "V"
+                            elemText = xmlDoc.CreateTextNode("VD")
+                            xmlP.AppendChild(elemText)
+                        Case "T"
+                            elemText = xmlDoc.CreateTextNode("TL")
+                            xmlP.AppendChild(elemText)
+                        Case "G"
+                            elemText = xmlDoc.CreateTextNode("GT")
+                            xmlP.AppendChild(elemText)
+                        Case "P"
+                            elemText = xmlDoc.CreateTextNode("FP")
+                            xmlP.AppendChild(elemText)
+                        Case "O"
+                            elemText = xmlDoc.CreateTextNode("OR")
+                            xmlP.AppendChild(elemText)
+                    End Select
+                    'write doc number
+                    xmlP = xmlDoc.CreateElement("docnumber")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(.NDoc)
+                    xmlP.AppendChild(elemText)
+                    'write document number
+                    xmlP = xmlDoc.CreateElement("pribevandoc")
+                    xmlC.AppendChild(xmlP)
+                    elemText = xmlDoc.CreateTextNode(.NumDocumento)
+                    xmlP.AppendChild(elemText)
+                    'write signature
+                    xmlP = xmlDoc.CreateElement("signature")
+                    xmlC.AppendChild(xmlP)
+                    ' The signature goes in a CDATA section so its characters are stored without
+                    ' entity escaping.
+                    Dim strCDATA As XmlCDataSection = xmlDoc.CreateCDataSection(.Assinatura)
+                    xmlP.AppendChild(strCDATA)
+                End With
+            End If
+        Next
+        ' create the file name
+        Dim FilePath2 As String = String.Empty
+        Dim FileName As String = String.Empty
+        Dim FileExt As String = String.Empty
+        ' The output keeps the folder and extension of filePath and adds "_return" to the name, so
+        ' "C:\out\export.xml" becomes "C:\out\export_return.xml".
+        FilePath2 = Path.GetDirectoryName(filePath)
+        ' For a bare file name, GetDirectoryName returns an empty string. That becomes "\", which
+        ' places the file at the root of the current drive.
+        If Not FilePath2.EndsWith("\") Then FilePath2 &= "\"
+        FileName = Path.GetFileNameWithoutExtension(filePath) & "_return"
+        FileExt = Path.GetExtension(filePath)
+        xmlDoc.Save(FilePath2 & FileName & FileExt)
+    End Sub
+
+
+End Class
