@@ -665,7 +665,7 @@ Implements IVersion
                 If IsDate(.expeditionTime) Then
                     xmlP = xmlDoc.CreateElement("expeditiontime")
                     xmlC.AppendChild(xmlP)
-                    elemText = xmlDoc.CreateTextNode(Format(.expeditionTime, "HH:mm"))
+                    elemText = xmlDoc.CreateTextNode(Format(CDate(.expeditionTime), "HH:mm"))
                     xmlP.AppendChild(elemText)
                 End If
                 ' create vehicle registration

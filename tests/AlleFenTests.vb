@@ -24,7 +24,8 @@ Public Class AlleFenTests
             .isProcessing = True, .ProcessingMonth = 11, .ProcessingYear = 2026}
         documents = af.getListDocs()
         Dim doc As New Document With {.sequenceNumber = 3, .documentType = "FT", .docNumber = "W9", _
-            .documentDate = New Date(2026, 11, 3), .processingMonth = "11", .netTotal = 12.5D}
+            .documentDate = New Date(2026, 11, 3), .processingMonth = "11", .netTotal = 12.5D, _
+            .expeditionTime = "14:35"}
         doc.docRows.Add(New DocumentRow With {.productID = 7, .Description = "Caneca", .unitPrice = 6.25D, _
             .Quantity = 2, .lineNetTotal = 12.5D})
         documents.Add(doc)
@@ -62,6 +63,7 @@ Public Class AlleFenTests
         Assert.Equal(3, doc.sequenceNumber)
         Assert.Equal(New Date(2026, 11, 3), doc.documentDate)
         Assert.Equal(12.5D, doc.netTotal)
+        Assert.Equal("14:35", doc.expeditionTime)
         Assert.Equal("Caneca", doc.GetRow(0).Description)
         Assert.Equal(2D, doc.GetRow(0).Quantity)
     End Sub
