@@ -103,11 +103,11 @@ Public Class AlleFen
         _errorMessage = String.Empty
         _docsNumber = 0
         Try
+            ' A missing file, an empty path, or an extension other than ".xml" (in any letter
+            ' case) ends the load with False and the reason in errorMessage.
+            If Not File.Exists(filePath) Then Throw New Exception("The file path doesn´t exist.")
             If Not String.IsNullOrEmpty(filePath) Then
-                ' A missing file, or an extension other than lowercase ".xml" (the comparison is
-                ' case sensitive), skips all loading. The call still returns True with
-                ' NumberOfDocuments at 0 and no error message.
-                If File.Exists(filePath) And Path.GetExtension(filePath) = ".xml" Then
+                If File.Exists(filePath) And LCase(Path.GetExtension(filePath)) = ".xml" Then
                     fPath = filePath
                     'Get Header Data
                     GetFileHeader()
@@ -127,6 +127,8 @@ Public Class AlleFen
                     Else
                         Throw New Exception("File not supported!")
                     End If
+                Else
+                    Throw New Exception("File not supported!")
                 End If
             End If
         Catch ex As Exception

@@ -121,6 +121,17 @@ Public Class AlleFenTests
         Assert.StartsWith("The list of documents is empty.", af.errorMessage)
     End Sub
 
+    <Fact>
+    Public Sub LoadXMLFile_FailsOnMissingFileAndLoadsUppercaseExtension()
+        Dim af As New AlleFen.AlleFen
+        Assert.False(af.LoadXMLFile(Path.Combine(folder, "missing.xml")))
+        Assert.Equal("The file path doesn´t exist.", af.errorMessage)
+        Dim upper As String = Path.Combine(folder, "SAMPLE.XML")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sample.xml"), upper)
+        Assert.True(af.LoadXMLFile(upper), af.errorMessage)
+        Assert.Equal(2, af.NumberOfDocuments)
+    End Sub
+
     <Theory>
     <InlineData("<applicationname>Loja</applicationname><fileversion>2</fileversion>", "File version not supported!")>
     <InlineData("<fileversion>1</fileversion>", "File not supported!")>
