@@ -159,10 +159,10 @@ Implements IVersion
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "nettotal" Then
                     Dim decValue As Decimal
-                    ' The dot is swapped for a comma before parsing with the current culture, so
-                    ' "12.50" reads as 12.5 only where the comma is the decimal separator. Every
-                    ' decimal field in this method depends on that.
-                    If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                    ' The comma is swapped for a dot and the text parsed with the invariant culture,
+                    ' so "12.50" and "12,50" both read as 12.5 whatever the machine's culture. Every
+                    ' decimal field in this method is read that way.
+                    If Decimal.TryParse(xTempNode.Value.Replace(",", "."), NumberStyles.Number, CultureInfo.InvariantCulture, decValue) Then
                         Doc.netTotal = decValue
                     Else
                         Throw New Exception("Incorrect net total at sequence number: " & Doc.sequenceNumber _
@@ -175,7 +175,7 @@ Implements IVersion
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "taxretainedvalue" Then
                     Dim decValue As Decimal
-                    If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                    If Decimal.TryParse(xTempNode.Value.Replace(",", "."), NumberStyles.Number, CultureInfo.InvariantCulture, decValue) Then
                         Doc.taxRetainedValue = decValue
                     Else
                         Throw New Exception("Incorrect tax retained value at sequence number: " & Doc.sequenceNumber _
@@ -188,7 +188,7 @@ Implements IVersion
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "taxamount" Then
                     Dim decValue As Decimal
-                    If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                    If Decimal.TryParse(xTempNode.Value.Replace(",", "."), NumberStyles.Number, CultureInfo.InvariantCulture, decValue) Then
                         Doc.taxAmount = decValue
                     Else
                         Throw New Exception("Incorrect tax amount at sequence number: " & Doc.sequenceNumber _
@@ -201,7 +201,7 @@ Implements IVersion
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "grosstotal" Then
                     Dim decValue As Decimal
-                    If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                    If Decimal.TryParse(xTempNode.Value.Replace(",", "."), NumberStyles.Number, CultureInfo.InvariantCulture, decValue) Then
                         Doc.grossTotal = decValue
                     Else
                         Throw New Exception("Incorrect gross total at sequence number: " & Doc.sequenceNumber _
@@ -239,7 +239,7 @@ Implements IVersion
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "taxretainedpercentage" Then
                     Dim decValue As Decimal
-                    If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                    If Decimal.TryParse(xTempNode.Value.Replace(",", "."), NumberStyles.Number, CultureInfo.InvariantCulture, decValue) Then
                         Doc.taxRetainedPercentage = decValue
                     Else
                         Throw New Exception("Incorrect tax retained percentage at sequence number: " & Doc.sequenceNumber _
@@ -378,7 +378,7 @@ Implements IVersion
                 If Not xTempNode Is Nothing Then
                     If xTempNode.LocalName = "unitprice" Then
                         Dim decValue As Decimal
-                        If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                        If Decimal.TryParse(xTempNode.Value.Replace(",", "."), NumberStyles.Number, CultureInfo.InvariantCulture, decValue) Then
                             dNode.unitPrice = decValue
                         Else
                             Throw New Exception("Incorrect unit price at sequence number: " & Doc.sequenceNumber _
@@ -390,7 +390,7 @@ Implements IVersion
                 If Not xTempNode Is Nothing Then
                     If xTempNode.LocalName = "tax" Then
                         Dim decValue As Decimal
-                        If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                        If Decimal.TryParse(xTempNode.Value.Replace(",", "."), NumberStyles.Number, CultureInfo.InvariantCulture, decValue) Then
                             dNode.Tax = decValue
                         Else
                             Throw New Exception("Incorrect tax at sequence number: " & Doc.sequenceNumber _
@@ -404,7 +404,7 @@ Implements IVersion
                 If Not xTempNode Is Nothing Then
                     If xTempNode.LocalName = "quantity" Then
                         Dim decValue As Decimal
-                        If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                        If Decimal.TryParse(xTempNode.Value.Replace(",", "."), NumberStyles.Number, CultureInfo.InvariantCulture, decValue) Then
                             dNode.Quantity = decValue
                         Else
                             Throw New Exception("Incorrect quantity at sequence number: " & Doc.sequenceNumber _
@@ -416,7 +416,7 @@ Implements IVersion
                 If Not xTempNode Is Nothing Then
                     If xTempNode.LocalName = "discount" Then
                         Dim decValue As Decimal
-                        If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                        If Decimal.TryParse(xTempNode.Value.Replace(",", "."), NumberStyles.Number, CultureInfo.InvariantCulture, decValue) Then
                             dNode.Discount = decValue
                         Else
                             Throw New Exception("Incorrect discount at sequence number: " & Doc.sequenceNumber _
@@ -428,7 +428,7 @@ Implements IVersion
                 If Not xTempNode Is Nothing Then
                     If xTempNode.LocalName = "linenettotal" Then
                         Dim decValue As Decimal
-                        If Decimal.TryParse(xTempNode.Value.Replace(".", ","), decValue) Then
+                        If Decimal.TryParse(xTempNode.Value.Replace(",", "."), NumberStyles.Number, CultureInfo.InvariantCulture, decValue) Then
                             dNode.lineNetTotal = decValue
                         Else
                             Throw New Exception("Incorrect line net total at sequence number: " & Doc.sequenceNumber _
@@ -585,8 +585,8 @@ Implements IVersion
                 xmlP = xmlDoc.CreateElement("taxretainedvalue")
                 xmlC.AppendChild(xmlP)
                 ' "##0.00" rounds to two places without grouping, so 1234.567 becomes "1234.57",
-                ' using the current culture's decimal separator. LoadDocuments accepts a dot, or a
-                ' comma under a comma culture.
+                ' using the current culture's decimal separator. LoadDocuments accepts a dot or a
+                ' comma in any culture.
                 elemText = xmlDoc.CreateTextNode(Format(.taxRetainedValue, "##0.00"))
                 xmlP.AppendChild(elemText)
                 ' create tax amount

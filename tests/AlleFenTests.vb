@@ -32,8 +32,11 @@ Public Class AlleFenTests
         Return af
     End Function
 
-    <Fact>
-    Public Sub LoadXMLFile_ReadsHeaderDocumentsAndRows()
+    <Theory>
+    <InlineData("pt-PT")>
+    <InlineData("en-US")>
+    Public Sub LoadXMLFile_ReadsHeaderDocumentsAndRows(ByVal culture As String)
+        Thread.CurrentThread.CurrentCulture = New CultureInfo(culture)
         Dim af As New AlleFen.AlleFen
         Assert.True(af.LoadXMLFile(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sample.xml")), af.errorMessage)
         Assert.Equal("Loja Online", af.applicationName)
