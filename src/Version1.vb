@@ -818,9 +818,9 @@ Implements IVersion
         ' The output keeps the folder and extension of filePath and adds "_return" to the name, so
         ' "C:\out\export.xml" becomes "C:\out\export_return.xml".
         FilePath2 = Path.GetDirectoryName(filePath)
-        ' For a bare file name, GetDirectoryName returns an empty string. That becomes "\", which
-        ' places the file at the root of the current drive.
-        If Not FilePath2.EndsWith("\") Then FilePath2 &= "\"
+        ' For a bare file name, GetDirectoryName returns an empty string, which is left empty so
+        ' the file goes to the working folder.
+        If FilePath2 <> "" AndAlso Not FilePath2.EndsWith("\") Then FilePath2 &= "\"
         FileName = Path.GetFileNameWithoutExtension(filePath) & "_return"
         FileExt = Path.GetExtension(filePath)
         xmlDoc.Save(FilePath2 & FileName & FileExt)
