@@ -46,10 +46,10 @@ Implements IVersion
         Dim xNodes As XPathNodeIterator = xNavSelf.Select("/pribevan/document")
         Do While xNodes.MoveNext
             Dim Doc As New Document
-            Dim xNavRow As XPathNavigator
-            xNavRow = xNodes.Current
+            Dim xNavDoc As XPathNavigator
+            xNavDoc = xNodes.Current
             ' get sequence number
-            Dim xTempNode As XPathNavigator = xNavRow.SelectSingleNode("sequencenumber")
+            Dim xTempNode As XPathNavigator = xNavDoc.SelectSingleNode("sequencenumber")
             ' The sequence number is read first so every later error message can cite it. When it
             ' is missing or empty, the messages show the field's default value instead.
             If Not xTempNode Is Nothing Then
@@ -66,14 +66,14 @@ Implements IVersion
                 End If
             End If
             ' get document type
-            xTempNode = xNavRow.SelectSingleNode("documenttype")
+            xTempNode = xNavDoc.SelectSingleNode("documenttype")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "documenttype" Then
                     Doc.documentType = xTempNode.Value
                 End If
             End If
             ' get document number
-            xTempNode = xNavRow.SelectSingleNode("docnumber")
+            xTempNode = xNavDoc.SelectSingleNode("docnumber")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "docnumber" _
                  AndAlso Not String.IsNullOrEmpty(xTempNode.Value) Then
@@ -81,7 +81,7 @@ Implements IVersion
                 End If
             End If
             ' get client NIF
-            xTempNode = xNavRow.SelectSingleNode("clientnif")
+            xTempNode = xNavDoc.SelectSingleNode("clientnif")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "clientnif" _
                 AndAlso Not String.IsNullOrEmpty(xTempNode.Value) Then
@@ -89,14 +89,14 @@ Implements IVersion
                 End If
             End If
             ' get document date
-            xTempNode = xNavRow.SelectSingleNode("documentdate")
+            xTempNode = xNavDoc.SelectSingleNode("documentdate")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "documentdate" Then
-                    Dim iValue As Date
+                    Dim dateValue As Date
                     ' Unlike the text fields, an empty documentdate fails TryParse and throws.
                     ' Only an absent element leaves the date unset. Both TryParse and CDate follow
                     ' the current culture.
-                    If DateTime.TryParse(xTempNode.Value, iValue) Then
+                    If DateTime.TryParse(xTempNode.Value, dateValue) Then
                         Doc.documentDate = CDate(xTempNode.Value)
                     Else
                         Throw New Exception("Incorrect document date at sequence number: " & Doc.sequenceNumber _
@@ -105,11 +105,11 @@ Implements IVersion
                 End If
             End If
             ' get expiration date
-            xTempNode = xNavRow.SelectSingleNode("expirationdate")
+            xTempNode = xNavDoc.SelectSingleNode("expirationdate")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "expirationdate" Then
-                    Dim iValue As Date
-                    If DateTime.TryParse(xTempNode.Value, iValue) Then
+                    Dim dateValue As Date
+                    If DateTime.TryParse(xTempNode.Value, dateValue) Then
                         Doc.expirationDate = CDate(xTempNode.Value)
                     Else
                         Throw New Exception("Incorrect expiration date at sequence number: " & Doc.sequenceNumber _
@@ -118,7 +118,7 @@ Implements IVersion
                 End If
             End If
             ' get processing month
-            xTempNode = xNavRow.SelectSingleNode("processingmonth")
+            xTempNode = xNavDoc.SelectSingleNode("processingmonth")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "processingmonth" _
                 AndAlso Not String.IsNullOrEmpty(xTempNode.Value) Then
@@ -134,7 +134,7 @@ Implements IVersion
                 End If
             End If
             ' get processing year
-            xTempNode = xNavRow.SelectSingleNode("processingyear")
+            xTempNode = xNavDoc.SelectSingleNode("processingyear")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "processingyear" _
                 AndAlso Not String.IsNullOrEmpty(xTempNode.Value) Then
@@ -148,14 +148,14 @@ Implements IVersion
                 End If
             End If
             ' get description
-            xTempNode = xNavRow.SelectSingleNode("description")
+            xTempNode = xNavDoc.SelectSingleNode("description")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "description" Then
                     Doc.Description = xTempNode.Value
                 End If
             End If
             ' get net total
-            xTempNode = xNavRow.SelectSingleNode("nettotal")
+            xTempNode = xNavDoc.SelectSingleNode("nettotal")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "nettotal" Then
                     Dim decValue As Decimal
@@ -171,7 +171,7 @@ Implements IVersion
                 End If
             End If
             ' get tax retained value
-            xTempNode = xNavRow.SelectSingleNode("taxretainedvalue")
+            xTempNode = xNavDoc.SelectSingleNode("taxretainedvalue")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "taxretainedvalue" Then
                     Dim decValue As Decimal
@@ -184,7 +184,7 @@ Implements IVersion
                 End If
             End If
             ' get vat amount
-            xTempNode = xNavRow.SelectSingleNode("taxamount")
+            xTempNode = xNavDoc.SelectSingleNode("taxamount")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "taxamount" Then
                     Dim decValue As Decimal
@@ -197,7 +197,7 @@ Implements IVersion
                 End If
             End If
             ' get gross total
-            xTempNode = xNavRow.SelectSingleNode("grosstotal")
+            xTempNode = xNavDoc.SelectSingleNode("grosstotal")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "grosstotal" Then
                     Dim decValue As Decimal
@@ -210,7 +210,7 @@ Implements IVersion
                 End If
             End If
             ' get observations
-            xTempNode = xNavRow.SelectSingleNode("observations")
+            xTempNode = xNavDoc.SelectSingleNode("observations")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "observations" Then
                     Doc.Observations = xTempNode.Value
@@ -218,15 +218,15 @@ Implements IVersion
                 End If
             End If
             ' get tax retained
-            xTempNode = xNavRow.SelectSingleNode("taxretained")
+            xTempNode = xNavDoc.SelectSingleNode("taxretained")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "taxretained" Then
-                    Dim iValue As Boolean
+                    Dim boolValue As Boolean
                     ' Boolean.TryParse accepts only "true" or "false" in any letter case. "1", "0"
                     ' or an empty value throw. WriteXML writes the lowercase words, so its output
                     ' reads back.
-                    If Boolean.TryParse(xTempNode.Value, iValue) Then
-                        Doc.taxRetained = iValue
+                    If Boolean.TryParse(xTempNode.Value, boolValue) Then
+                        Doc.taxRetained = boolValue
                     Else
                         Throw New Exception("Incorrect tax retained at sequence number: " & Doc.sequenceNumber _
                            & ". Please insert a boolean value.")
@@ -235,7 +235,7 @@ Implements IVersion
                 End If
             End If
             ' get tax retained percentage
-            xTempNode = xNavRow.SelectSingleNode("taxretainedpercentage")
+            xTempNode = xNavDoc.SelectSingleNode("taxretainedpercentage")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "taxretainedpercentage" Then
                     Dim decValue As Decimal
@@ -249,12 +249,12 @@ Implements IVersion
                 End If
             End If
             ' get tax included
-            xTempNode = xNavRow.SelectSingleNode("taxincluded")
+            xTempNode = xNavDoc.SelectSingleNode("taxincluded")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "taxincluded" Then
-                    Dim decValue As Boolean
-                    If Boolean.TryParse(xTempNode.Value, decValue) Then
-                        Doc.taxIncluded = decValue
+                    Dim boolValue As Boolean
+                    If Boolean.TryParse(xTempNode.Value, boolValue) Then
+                        Doc.taxIncluded = boolValue
                     Else
                         Throw New Exception("Incorrect tax included at sequence number: " & Doc.sequenceNumber _
                           & ". Please insert a boolean value.")
@@ -262,7 +262,7 @@ Implements IVersion
                 End If
             End If
             ' get generate mb reference
-            xTempNode = xNavRow.SelectSingleNode("genmbreference")
+            xTempNode = xNavDoc.SelectSingleNode("genmbreference")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "genmbreference" Then
                     Dim boolValue As Boolean
@@ -275,21 +275,21 @@ Implements IVersion
                 End If
             End If
             ' get tax exemption
-            xTempNode = xNavRow.SelectSingleNode("taxexemption")
+            xTempNode = xNavDoc.SelectSingleNode("taxexemption")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "taxexemption" Then
                     Doc.taxExemption = xTempNode.Value
                 End If
             End If
             ' get ship point 
-            xTempNode = xNavRow.SelectSingleNode("shipfrom")
+            xTempNode = xNavDoc.SelectSingleNode("shipfrom")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "shipfrom" Then
                     Doc.shipFrom = xTempNode.Value
                 End If
             End If
             ' get delivery point 
-            xTempNode = xNavRow.SelectSingleNode("shipto")
+            xTempNode = xNavDoc.SelectSingleNode("shipto")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "shipto" Then
                     Doc.shipTo = xTempNode.Value
@@ -297,12 +297,12 @@ Implements IVersion
                 End If
             End If
             ' get expedition date
-            xTempNode = xNavRow.SelectSingleNode("expeditiondate")
+            xTempNode = xNavDoc.SelectSingleNode("expeditiondate")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "expeditiondate" Then
-                    Dim iValue As Date
-                    If DateTime.TryParse(xTempNode.Value, iValue) Then
-                        Doc.expeditionDate = iValue
+                    Dim dateValue As Date
+                    If DateTime.TryParse(xTempNode.Value, dateValue) Then
+                        Doc.expeditionDate = dateValue
                     Else
                         Throw New Exception("Incorrect expedition date at sequence number: " & Doc.sequenceNumber _
                            & ". Please insert a date value.")
@@ -311,12 +311,12 @@ Implements IVersion
                 End If
             End If
             ' get delivery date
-            xTempNode = xNavRow.SelectSingleNode("deliverydate")
+            xTempNode = xNavDoc.SelectSingleNode("deliverydate")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "deliverydate" Then
-                    Dim iValue As Date
-                    If DateTime.TryParse(xTempNode.Value, iValue) Then
-                        Doc.deliveryDate = iValue
+                    Dim dateValue As Date
+                    If DateTime.TryParse(xTempNode.Value, dateValue) Then
+                        Doc.deliveryDate = dateValue
                     Else
                         Throw New Exception("Incorrect delivery date at sequence number: " & Doc.sequenceNumber _
                            & ". Please insert a date value.")
@@ -324,14 +324,14 @@ Implements IVersion
                 End If
             End If
             ' get expedition time
-            xTempNode = xNavRow.SelectSingleNode("expeditiontime")
+            xTempNode = xNavDoc.SelectSingleNode("expeditiontime")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "expeditiontime" Then
-                    Dim iValue As Date
-                    If DateTime.TryParse(xTempNode.Value, iValue) Then
+                    Dim dateValue As Date
+                    If DateTime.TryParse(xTempNode.Value, dateValue) Then
                         ' Only hours and minutes are kept, as text, so "14:35:20" becomes "14:35".
                         ' Any date part in the value is dropped.
-                        Doc.expeditionTime = Format(iValue, "HH:mm")
+                        Doc.expeditionTime = Format(dateValue, "HH:mm")
                     Else
                         Throw New Exception("Incorrect expedition time at sequence number: " & Doc.sequenceNumber _
                            & ". Please insert a time value.")
@@ -339,7 +339,7 @@ Implements IVersion
                 End If
             End If
             ' get vehicle registration
-            xTempNode = xNavRow.SelectSingleNode("vehicleregistration")
+            xTempNode = xNavDoc.SelectSingleNode("vehicleregistration")
             If Not xTempNode Is Nothing Then
                 If xTempNode.LocalName = "vehicleregistration" Then
                     Doc.vehicleRegistration = xTempNode.Value
@@ -347,13 +347,13 @@ Implements IVersion
             End If
             ' Rows are this document's own row children, read in document order. Their error
             ' messages cite the document's sequence number, not the row's position.
-            Dim lstNodes As XPathNodeIterator = xNavRow.Select("row")
+            Dim lstNodes As XPathNodeIterator = xNavDoc.Select("row")
             Do While lstNodes.MoveNext
                 ' get row info
-                Dim dNode As New DocumentRow
-                Dim xNav As XPathNavigator
-                xNav = lstNodes.Current
-                xTempNode = xNav.SelectSingleNode("productid")
+                Dim docRow As New DocumentRow
+                Dim xNavRow As XPathNavigator
+                xNavRow = lstNodes.Current
+                xTempNode = xNavRow.SelectSingleNode("productid")
                 If Not xTempNode Is Nothing Then
                     If xTempNode.LocalName = "productid" AndAlso _
                         Not String.IsNullOrEmpty(xTempNode.Value) Then
@@ -361,37 +361,37 @@ Implements IVersion
                         ' productid is parsed as Integer, unlike the Long sequence number. A value
                         ' beyond Integer range fails TryParse and throws the numeric-value error.
                         If Integer.TryParse(xTempNode.Value, iValue) Then
-                            dNode.productID = iValue
+                            docRow.productID = iValue
                         Else
                             Throw New Exception("Incorrect product id at sequence number: " & Doc.sequenceNumber _
                           & ". Please insert a numeric value.")
                         End If
                     End If
                 End If
-                xTempNode = xNav.SelectSingleNode("description")
+                xTempNode = xNavRow.SelectSingleNode("description")
                 If Not xTempNode Is Nothing Then
                     If xTempNode.LocalName = "description" Then
-                        dNode.Description = xTempNode.Value
+                        docRow.Description = xTempNode.Value
                     End If
                 End If
-                xTempNode = xNav.SelectSingleNode("unitprice")
+                xTempNode = xNavRow.SelectSingleNode("unitprice")
                 If Not xTempNode Is Nothing Then
                     If xTempNode.LocalName = "unitprice" Then
                         Dim decValue As Decimal
                         If Decimal.TryParse(xTempNode.Value.Replace(",", "."), NumberStyles.Number, CultureInfo.InvariantCulture, decValue) Then
-                            dNode.unitPrice = decValue
+                            docRow.unitPrice = decValue
                         Else
                             Throw New Exception("Incorrect unit price at sequence number: " & Doc.sequenceNumber _
                           & ". Please insert a decimal value.")
                         End If
                     End If
                 End If
-                xTempNode = xNav.SelectSingleNode("tax")
+                xTempNode = xNavRow.SelectSingleNode("tax")
                 If Not xTempNode Is Nothing Then
                     If xTempNode.LocalName = "tax" Then
                         Dim decValue As Decimal
                         If Decimal.TryParse(xTempNode.Value.Replace(",", "."), NumberStyles.Number, CultureInfo.InvariantCulture, decValue) Then
-                            dNode.Tax = decValue
+                            docRow.Tax = decValue
                         Else
                             Throw New Exception("Incorrect tax at sequence number: " & Doc.sequenceNumber _
                          & ". Please insert a decimal value.")
@@ -400,43 +400,43 @@ Implements IVersion
                     End If
                 End If
 
-                xTempNode = xNav.SelectSingleNode("quantity")
+                xTempNode = xNavRow.SelectSingleNode("quantity")
                 If Not xTempNode Is Nothing Then
                     If xTempNode.LocalName = "quantity" Then
                         Dim decValue As Decimal
                         If Decimal.TryParse(xTempNode.Value.Replace(",", "."), NumberStyles.Number, CultureInfo.InvariantCulture, decValue) Then
-                            dNode.Quantity = decValue
+                            docRow.Quantity = decValue
                         Else
                             Throw New Exception("Incorrect quantity at sequence number: " & Doc.sequenceNumber _
                           & ". Please insert a decimal value.")
                         End If
                     End If
                 End If
-                xTempNode = xNav.SelectSingleNode("discount")
+                xTempNode = xNavRow.SelectSingleNode("discount")
                 If Not xTempNode Is Nothing Then
                     If xTempNode.LocalName = "discount" Then
                         Dim decValue As Decimal
                         If Decimal.TryParse(xTempNode.Value.Replace(",", "."), NumberStyles.Number, CultureInfo.InvariantCulture, decValue) Then
-                            dNode.Discount = decValue
+                            docRow.Discount = decValue
                         Else
                             Throw New Exception("Incorrect discount at sequence number: " & Doc.sequenceNumber _
                           & ". Please insert a decimal value.")
                         End If
                     End If
                 End If
-                xTempNode = xNav.SelectSingleNode("linenettotal")
+                xTempNode = xNavRow.SelectSingleNode("linenettotal")
                 If Not xTempNode Is Nothing Then
                     If xTempNode.LocalName = "linenettotal" Then
                         Dim decValue As Decimal
                         If Decimal.TryParse(xTempNode.Value.Replace(",", "."), NumberStyles.Number, CultureInfo.InvariantCulture, decValue) Then
-                            dNode.lineNetTotal = decValue
+                            docRow.lineNetTotal = decValue
                         Else
                             Throw New Exception("Incorrect line net total at sequence number: " & Doc.sequenceNumber _
                           & ". Please insert a decimal value.")
                         End If
                     End If
                 End If
-                Doc.docRows.Add(dNode)
+                Doc.docRows.Add(docRow)
             Loop
             ' end row info
             lstDocs.Add(Doc)
