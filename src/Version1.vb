@@ -465,9 +465,9 @@ Implements IVersion
         ByVal ProcessingMonth As Integer, ByVal ProcessingYear As Integer, _
         ByVal lstDocuments As Collection) _
         Implements IVersion.WriteXML
-        Dim strDoc As Document
+        Dim doc As Document
         For Each objDoc As Object In lstDocuments
-            strDoc = objDoc
+            doc = objDoc
         Next
         ' Create an instance of the XmlDocument class.
         Dim xmlDoc As New XmlDocument()
@@ -505,14 +505,14 @@ Implements IVersion
         End If
         Dim xmlP As XmlElement
         Dim xmlF As XmlElement
-        Dim strTask As DocumentRow
+        Dim docRow As DocumentRow
         ' Each item is converted to Document as the loop reaches it, so any other type throws
         ' InvalidCastException.
-        For Each strDoc In lstDocuments
+        For Each doc In lstDocuments
             'write Document
             xmlC = xmlDoc.CreateElement("document")
             xmlRoot.AppendChild(xmlC)
-            With strDoc
+            With doc
                 ' create sequence number
                 xmlP = xmlDoc.CreateElement("sequencenumber")
                 xmlC.AppendChild(xmlP)
@@ -676,43 +676,43 @@ Implements IVersion
                     xmlP.AppendChild(elemText)
                 End If
                 ' write row info
-                For Each strTask In .docRows
+                For Each docRow In .docRows
                     xmlP = xmlDoc.CreateElement("row")
                     xmlC.AppendChild(xmlP)
                     'write productid
                     xmlF = xmlDoc.CreateElement("productid")
                     xmlP.AppendChild(xmlF)
-                    elemText = xmlDoc.CreateTextNode(strTask.productID)
+                    elemText = xmlDoc.CreateTextNode(docRow.productID)
                     xmlF.AppendChild(elemText)
                     'write description
                     xmlF = xmlDoc.CreateElement("description")
                     xmlP.AppendChild(xmlF)
-                    elemText = xmlDoc.CreateTextNode(strTask.Description)
+                    elemText = xmlDoc.CreateTextNode(docRow.Description)
                     xmlF.AppendChild(elemText)
                     'write unit price
                     xmlF = xmlDoc.CreateElement("unitprice")
                     xmlP.AppendChild(xmlF)
-                    elemText = xmlDoc.CreateTextNode(strTask.unitPrice)
+                    elemText = xmlDoc.CreateTextNode(docRow.unitPrice)
                     xmlF.AppendChild(elemText)
                     'write tax 
                     xmlF = xmlDoc.CreateElement("tax")
                     xmlP.AppendChild(xmlF)
-                    elemText = xmlDoc.CreateTextNode(Format(strTask.Tax, "##0.00"))
+                    elemText = xmlDoc.CreateTextNode(Format(docRow.Tax, "##0.00"))
                     xmlF.AppendChild(elemText)
                     'write quantity
                     xmlF = xmlDoc.CreateElement("quantity")
                     xmlP.AppendChild(xmlF)
-                    elemText = xmlDoc.CreateTextNode(Format(strTask.Quantity, "##0.00"))
+                    elemText = xmlDoc.CreateTextNode(Format(docRow.Quantity, "##0.00"))
                     xmlF.AppendChild(elemText)
                     'write discount
                     xmlF = xmlDoc.CreateElement("discount")
                     xmlP.AppendChild(xmlF)
-                    elemText = xmlDoc.CreateTextNode(Format(strTask.Discount, "##0.00"))
+                    elemText = xmlDoc.CreateTextNode(Format(docRow.Discount, "##0.00"))
                     xmlF.AppendChild(elemText)
                     'write line net total
                     xmlF = xmlDoc.CreateElement("linenettotal")
                     xmlP.AppendChild(xmlF)
-                    elemText = xmlDoc.CreateTextNode(Format(strTask.lineNetTotal, "##0.00"))
+                    elemText = xmlDoc.CreateTextNode(Format(docRow.lineNetTotal, "##0.00"))
                     xmlF.AppendChild(elemText)
                 Next
             End With
