@@ -466,9 +466,6 @@ Implements IVersion
         ByVal lstDocuments As Collection) _
         Implements IVersion.WriteXML
         Dim doc As Document
-        For Each objDoc As Object In lstDocuments
-            doc = objDoc
-        Next
         ' Create an instance of the XmlDocument class.
         Dim xmlDoc As New XmlDocument()
 
@@ -538,7 +535,7 @@ Implements IVersion
                     xmlP.AppendChild(elemText)
                 End If
                 ' create document date
-                If CDate(.documentDate) > CDate(#12:00:00 AM#) Then
+                If .documentDate > Date.MinValue Then
                     xmlP = xmlDoc.CreateElement("documentdate")
                     xmlC.AppendChild(xmlP)
                     ' Only the date part is written, as yyyy-MM-dd, so any time held in
@@ -547,7 +544,7 @@ Implements IVersion
                     xmlP.AppendChild(elemText)
                 End If
                 ' create expiration date
-                If CDate(.expirationDate) > CDate(#12:00:00 AM#) Then
+                If .expirationDate > Date.MinValue Then
                     xmlP = xmlDoc.CreateElement("expirationdate")
                     xmlC.AppendChild(xmlP)
                     elemText = xmlDoc.CreateTextNode(Format(.expirationDate, "yyyy-MM-dd"))
@@ -648,14 +645,14 @@ Implements IVersion
                     xmlP.AppendChild(elemText)
                 End If
                 ' create expedition date
-                If CDate(.expeditionDate) > CDate(#12:00:00 AM#) Then
+                If .expeditionDate > Date.MinValue Then
                     xmlP = xmlDoc.CreateElement("expeditiondate")
                     xmlC.AppendChild(xmlP)
                     elemText = xmlDoc.CreateTextNode(Format(.expeditionDate, "yyyy-MM-dd"))
                     xmlP.AppendChild(elemText)
                 End If
                 ' create delivery date
-                If CDate(.deliveryDate) > CDate(#12:00:00 AM#) Then
+                If .deliveryDate > Date.MinValue Then
                     xmlP = xmlDoc.CreateElement("deliverydate")
                     xmlC.AppendChild(xmlP)
                     elemText = xmlDoc.CreateTextNode(Format(.deliveryDate, "yyyy-MM-dd"))
