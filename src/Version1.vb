@@ -803,24 +803,24 @@ Implements IVersion
                     xmlC.AppendChild(xmlP)
                     ' The signature goes in a CDATA section so its characters are stored without
                     ' entity escaping.
-                    Dim strCDATA As XmlCDataSection = xmlDoc.CreateCDataSection(.Assinatura)
-                    xmlP.AppendChild(strCDATA)
+                    Dim xmlCData As XmlCDataSection = xmlDoc.CreateCDataSection(.Assinatura)
+                    xmlP.AppendChild(xmlCData)
                 End With
             End If
         Next
         ' create the file name
-        Dim FilePath2 As String = String.Empty
+        Dim FileFolder As String = String.Empty
         Dim FileName As String = String.Empty
         Dim FileExt As String = String.Empty
         ' The output keeps the folder and extension of filePath and adds "_return" to the name, so
         ' "C:\out\export.xml" becomes "C:\out\export_return.xml".
-        FilePath2 = Path.GetDirectoryName(filePath)
+        FileFolder = Path.GetDirectoryName(filePath)
         ' For a bare file name, GetDirectoryName returns an empty string, which is left empty so
         ' the file goes to the working folder.
-        If FilePath2 <> "" AndAlso Not FilePath2.EndsWith("\") Then FilePath2 &= "\"
+        If FileFolder <> "" AndAlso Not FileFolder.EndsWith("\") Then FileFolder &= "\"
         FileName = Path.GetFileNameWithoutExtension(filePath) & "_return"
         FileExt = Path.GetExtension(filePath)
-        xmlDoc.Save(FilePath2 & FileName & FileExt)
+        xmlDoc.Save(FileFolder & FileName & FileExt)
     End Sub
 
 
