@@ -447,14 +447,12 @@ Implements IVersion
       Implements IVersion.GetDocument
         ' docNumber is a zero-based position in lstDocs, not the docnumber element. An index
         ' outside 0 to Count-1 throws ArgumentOutOfRangeException.
-        Dim doc As Document = lstDocs.Item(docNumber)
-        Return doc
+        Return lstDocs.Item(docNumber)
     End Function
 
     Public Overridable Function ValidateDoc(ByVal docObj As Object) As Boolean _
       Implements IVersion.ValidateDoc
-        Dim retValue As Boolean = True
-        Return retValue
+        Return True
     End Function
 
     ''' <summary>

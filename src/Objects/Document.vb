@@ -303,8 +303,7 @@ Public Class Document
 
         ' This returns the stored instance rather than a copy, so changes made to the returned row
         ' change the document.
-        Dim tempRow As DocumentRow = docRows.Item(rowNumber)
-        Return tempRow
+        Return docRows.Item(rowNumber)
 
     End Function
 #End Region
