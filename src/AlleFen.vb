@@ -212,7 +212,7 @@ Public Class AlleFen
     ''' <summary>
     ''' Get data for a single F.A.C.T.A.V.E. Document
     ''' </summary>
-    ''' <param name="docNumber">A number between 1 and count of returned documents</param>
+    ''' <param name="docNumber">A position from 0 to NumberOfDocuments - 1</param>
     ''' <returns>A collection of data for the selected document</returns>
     Public Function GetDocument(ByVal docNumber As Integer)
         ' This has no Try block, so errors reach the caller directly instead of errorMessage. It

@@ -283,7 +283,7 @@ Public Class Document
     Public docRows As New List(Of DocumentRow)
 #End Region
 
-#Region "Fuctions"
+#Region "Functions"
     ''' <summary>
     ''' Read on every call, so it reflects any rows added to or removed from docRows since the last
     ''' call.
